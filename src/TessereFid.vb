@@ -76,8 +76,8 @@ Public Class TessereFid
     Public Sub GeneraPacchettoTessere(ByVal IDPV As Integer, ByVal IDCircuitoTessFid As Integer, ByVal IDCategoriaTessFid As Integer, ByVal ProgressivoIniziale As Integer, ByVal NumTessere As Integer, ByVal PrefissoCostante As String, ByVal DataCreazione As Date, ByVal AnniValidita As Byte)
 		Dim oSPDef As New SqlDBStoredProc("uspGeneraTessereFidelity")
 		With oSPDef
-			.ParamNames = New String() {"@IDPV", "@IDCircuitoTessFid", "@IDCategoriaTessFid", "@ProgIniziale", "@NumTessere", "@LenghtCodTess", "@PrefCostante", "@FLWithCheckDigit", "@DataCreazione", "@AnniValidita"}
-			.ParamValues = New Object() {IDPV, IDCircuitoTessFid, IDCategoriaTessFid, ProgressivoIniziale, NumTessere, 13, PrefissoCostante, True, DataCreazione, AnniValidita}
+			.ParamNames = New String() {"@IDPV", "@IDCircuitoTessFid", "@IDCategoriaTessFid", "@ProgIniziale", "@NumTessere", "@LenghtCodTess", "@PrefCostante", "@FLWithCheckDigit", "@DataCreazione", "@AnniValidita", "@PassPhrase"}
+			.ParamValues = New Object() {IDPV, IDCircuitoTessFid, IDCategoriaTessFid, ProgressivoIniziale, NumTessere, 13, PrefissoCostante, True, DataCreazione, AnniValidita, _strPassPhrase}
 		End With
 		_MSSqlServer.ExecStoredProcedure(oSPDef, _DBConn, , 360)
 	End Sub
