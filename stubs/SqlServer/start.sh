@@ -1,0 +1,27 @@
+#!/usr/bin/env bash
+# Stand-in for SQL Server: starts PostgreSQL, loads the database (SqlServer.sql, then db/*.sql)
+# and starts the TDS listener in the background, then waits until it accepts connections.
+# Settings: SQLSERVER_PORT (1433), SQLSERVER_DB (fidelity).
+set -euo pipefail
+here=$(cd "$(dirname "$0")" && pwd)
+port=${SQLSERVER_PORT:-1433}
+db=${SQLSERVER_DB:-fidelity}
+
+pg_lsclusters -h | grep -q online || pg_ctlcluster 15 main start
+until pg_isready -q; do sleep 0.5; done
+su postgres -c "psql -qtAc \"SELECT 1 FROM pg_roles WHERE rolname = '$(whoami)'\"" | grep -q 1 ||
+  su postgres -c "createuser --superuser $(whoami)"
+
+# a stand-in that is running already is stopped, so that it drops no database in use
+pkill -f 'SqlServer.dll' || true
+dropdb --if-exists "$db"
+createdb "$db"
+for f in "$here/SqlServer.sql" "$here"/../../db/*.sql; do
+  [ -f "$f" ] && psql -q -v ON_ERROR_STOP=1 -d "$db" -f "$f"
+done
+
+dotnet build -v q -nologo -o "$here/bin/out" "$here/SqlServer.vbproj"
+SQLSERVER_PORT=$port SQLSERVER_PG="Host=/var/run/postgresql;Username=$(whoami);Database=$db" \
+  nohup dotnet "$here/bin/out/SqlServer.dll" > "$here/bin/sqlserver.log" 2>&1 &
+until (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null; do sleep 0.5; done
+echo "SQL Server stand-in on 127.0.0.1:$port, database $db"
