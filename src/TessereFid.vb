@@ -327,6 +327,7 @@ Public Class TessereFid
 			getTessera.DataCreazione = CDate(myReader("DataCreazione"))
 			getTessera.DataScadenza = CDate(myReader("DataScadenza"))
 			getTessera.Modificato = CBool(myReader("FLModificato"))
+			getTessera.Nota = myReader("Nota").ToString
             getTessera.TimeStamp = myReader("TimeStampCol")
 
             getTessera.DescrStato = myReader("DescrStatoTessFid").ToString
