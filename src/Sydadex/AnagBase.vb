@@ -53,7 +53,11 @@ Namespace Global.Sydadex.Anag
 		''' Torna l'ID dell'elemento con il codice indicato, -1 se non esiste.
 		''' </summary>
 		Public Function GetItemID(ByVal Codice As String) As Integer
-			Dim res As Object = _MSSqlServer.ExecuteScalar(String.Format("SELECT {0} FROM {1} WHERE {2} = @Codice", _IDField, _ViewName, _CodeField), _DBConn, New SqlParameter("@Codice", If(Codice, String.Empty)))
+			Return GetItemIDByCode(If(Codice, String.Empty))
+		End Function
+
+		Protected Function GetItemIDByCode(ByVal Codice As Object) As Integer
+			Dim res As Object = _MSSqlServer.ExecuteScalar(String.Format("SELECT {0} FROM {1} WHERE {2} = @Codice", _IDField, _ViewName, _CodeField), _DBConn, New SqlParameter("@Codice", Codice))
 			Return If(res Is Nothing OrElse IsDBNull(res), -1, CInt(res))
 		End Function
 
@@ -102,23 +106,17 @@ Namespace Global.Sydadex.Anag
 	''' Anagrafica con ID intero e codice intero.
 	''' </summary>
 	Public Class AnagBaseItemWithIntIDAndIntCode
-		Inherits AnagBase
-
-		Protected ReadOnly _IDField As String
-		Protected ReadOnly _CodeField As String
+		Inherits AnagBaseItemWithIntIDAndStrCode
 
 		''' <summary>
 		''' Torna l'ID dell'elemento con il codice indicato, -1 se non esiste.
 		''' </summary>
-		Public Function GetItemID(ByVal Codice As Integer) As Integer
-			Dim res As Object = _MSSqlServer.ExecuteScalar(String.Format("SELECT {0} FROM {1} WHERE {2} = @Codice", _IDField, _ViewName, _CodeField), _DBConn, New SqlParameter("@Codice", Codice))
-			Return If(res Is Nothing OrElse IsDBNull(res), -1, CInt(res))
+		Public Overloads Function GetItemID(ByVal Codice As Integer) As Integer
+			Return GetItemIDByCode(Codice)
 		End Function
 
 		Public Sub New(ByVal DBParams As MSSqlServer.DBParams, ByVal TableName As String, ByVal ViewName As String, ByVal IDField As String, ByVal CodeField As String, ByVal KeyFields() As String)
-			MyBase.New(DBParams, TableName, ViewName, KeyFields)
-			_IDField = IDField
-			_CodeField = CodeField
+			MyBase.New(DBParams, TableName, ViewName, IDField, CodeField, KeyFields)
 		End Sub
 
 	End Class
