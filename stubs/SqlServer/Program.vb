@@ -63,8 +63,9 @@ Module Program
 					Send(Stream, CType(Out.BaseStream, MemoryStream).ToArray())
 				Loop
 			End Using
-		Catch ex As IOException
-		Catch ex As SocketException
+		Catch ex As Exception
+			' the client went away, or sent what the stand-in does not speak: that connection ends
+			If TypeOf ex IsNot IOException Then Console.WriteLine(ex)
 		Finally
 			Client.Close()
 		End Try

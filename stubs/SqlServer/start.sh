@@ -23,5 +23,9 @@ done
 dotnet build -v q -nologo -o "$here/bin/out" "$here/SqlServer.vbproj"
 SQLSERVER_PORT=$port SQLSERVER_PG="Host=/var/run/postgresql;Username=$(whoami);Database=$db" \
   nohup dotnet "$here/bin/out/SqlServer.dll" > "$here/bin/sqlserver.log" 2>&1 &
-until (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null; do sleep 0.5; done
+for i in $(seq 120); do
+  (echo > /dev/tcp/127.0.0.1/$port) 2>/dev/null && break
+  [ "$i" = 120 ] && { cat "$here/bin/sqlserver.log"; exit 1; }
+  sleep 0.5
+done
 echo "SQL Server stand-in on 127.0.0.1:$port, database $db"
