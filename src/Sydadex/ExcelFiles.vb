@@ -18,7 +18,9 @@ Namespace Global.Sydadex.Shared
 		End Sub
 
 		Public Function SheetExist(ByVal Name As String) As Boolean
-			Return LoadExcelFileContent(Name) IsNot Nothing
+			Using Stream As IO.FileStream = IO.File.OpenRead(_FileName), Reader As IExcelDataReader = ExcelReaderFactory.CreateReader(Stream)
+				Return MoveToSheet(Reader, Name)
+			End Using
 		End Function
 
 		''' <summary>
@@ -27,23 +29,27 @@ Namespace Global.Sydadex.Shared
 		''' </summary>
 		Public Function LoadExcelFileContent(ByVal Name As String) As DataTable
 			Using Stream As IO.FileStream = IO.File.OpenRead(_FileName), Reader As IExcelDataReader = ExcelReaderFactory.CreateReader(Stream)
-				Do
-					If Reader.Name = Name.TrimEnd("$"c) Then
-						Dim DT As New DataTable(Reader.Name)
-						For I As Integer = 1 To Reader.FieldCount
-							DT.Columns.Add("F" & I)
-						Next
-						If _HasHeaderRow Then Reader.Read()
-						While Reader.Read()
-							Dim Values(Reader.FieldCount - 1) As Object
-							Reader.GetValues(Values)
-							DT.Rows.Add(Values)
-						End While
-						Return DT
-					End If
-				Loop While Reader.NextResult()
+				If Not MoveToSheet(Reader, Name) Then Return Nothing
+				Dim DT As New DataTable(Reader.Name)
+				For I As Integer = 1 To Reader.FieldCount
+					DT.Columns.Add("F" & I)
+				Next
+				If _HasHeaderRow Then Reader.Read()
+				While Reader.Read()
+					Dim Values(Reader.FieldCount - 1) As Object
+					Reader.GetValues(Values)
+					DT.Rows.Add(Values)
+				End While
+				Return DT
 			End Using
-			Return Nothing
+		End Function
+
+		' Porta il lettore sul foglio Name (con il $ finale)
+		Private Shared Function MoveToSheet(ByVal Reader As IExcelDataReader, ByVal Name As String) As Boolean
+			Do
+				If Reader.Name = Name.TrimEnd("$"c) Then Return True
+			Loop While Reader.NextResult()
+			Return False
 		End Function
 
 	End Class
