@@ -125,7 +125,7 @@ Module Program
 
 	Private Sub Login(Out As BinaryWriter, Database As String)
 		EnvChange(Out, 1, BVarChar(Database), BVarChar(Database))
-		EnvChange(Out, 7, New Byte() {5, 9, 4, &HD0, 0, &H34}, New Byte() {0})
+		EnvChange(Out, 7, New Byte() {5}.Concat(Collation).ToArray(), New Byte() {0})
 		EnvChange(Out, 4, BVarChar("4096"), BVarChar("4096"))
 		Dim Ack As New BinaryWriter(New MemoryStream, Encoding.Unicode)
 		Ack.Write(CByte(1))
