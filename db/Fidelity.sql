@@ -109,7 +109,7 @@ CREATE TABLE TesseraFidelity (
 
 CREATE TABLE RaccoltaFidelity (
 	IDRaccoltaFid serial PRIMARY KEY,
-	Codice varchar(20) NOT NULL UNIQUE,
+	Codice varchar(20) NOT NULL,
 	Descrizione varchar(100) NOT NULL,
 	DataInizio timestamp(3) NOT NULL,
 	DataFine timestamp(3) NOT NULL,
@@ -118,6 +118,9 @@ CREATE TABLE RaccoltaFidelity (
 	PrioritaCasse smallint NOT NULL,
 	TimeStampCol bytea
 );
+
+-- a collection may have no code (RaccolteFid.CheckItem with CodRequired False): the codes given are unique
+CREATE UNIQUE INDEX UQ_RaccoltaFidelity_Codice ON RaccoltaFidelity (Codice) WHERE Codice <> '';
 
 CREATE TABLE AccumulatoreFidelity (
 	IDAccumulatoreFid serial PRIMARY KEY,

@@ -57,6 +57,13 @@ Public Class AnagraficheTests
 			Assert.Equal(RaccoltaCheck.CodiceObbligatorio, DB.CheckItem(Other, True))
 			Other.Descrizione = ""
 			Assert.Equal(RaccoltaCheck.DescrizioneObbligatoria, DB.CheckItem(Other, False))
+			' with no code required, more than one collection is saved with none
+			Other.Descrizione = "senza codice"
+			For I As Integer = 1 To 2
+				Assert.Equal(RaccoltaCheck.OK, DB.CheckItem(Other, False))
+				DB.AddItem(Other)
+				Assert.Equal("", DB.GetItem(Other.ID).Codice)
+			Next
 
 			Dim Stale = DB.GetItem(Raccolta.ID)
 			DB.UpdItem(Raccolta)
