@@ -47,6 +47,7 @@ Public Class LogicaTests
 					 DS.Tables.Cast(Of DataTable).Select(Function(T) T.TableName))
 		Assert.Equal({"RaccolteFid_AccumulatoriFid", "TessereFid_SaldoAccumulatoreFid"}, DS.Relations.Cast(Of DataRelation).Select(Function(R) R.RelationName))
 		Dim CardRow As DataRow = Assert.Single(DS.Tables("TesseraFidelity").Rows.Cast(Of DataRow))
+		Assert.Equal({"IDTessFid", "Codice"}, CardRow.Table.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).Take(2))
 		Dim Saldo As DataRow = Assert.Single(CardRow.GetChildRows("TessereFid_SaldoAccumulatoreFid"))
 		Assert.Equal(Acc.ID, CInt(Saldo("IDAccumulatoreFid")))
 		Assert.Equal(42D, CDec(Saldo("Saldo")))
@@ -81,6 +82,8 @@ Public Class LogicaTests
 		Dim Filter As String = "viewClienteFidelity.Codice = " & Customer.Codice
 
 		Dim Row As DataRow = Assert.Single(_Logica.GetInfoClientiFidExportExcel(IDUtente, Filter).Rows.Cast(Of DataRow))
+		Assert.Equal({"Codice", "DataEmissione", "DataScadenza", "DescrCatTessFid", "DescrCircuitoTessFid", "DescrStatoTessFid", "IDClienteFid", "Codice1", "Nome", "Cognome"},
+					 Row.Table.Columns.Cast(Of DataColumn).Select(Function(C) C.ColumnName).Take(10))
 		Assert.Equal("Active", CStr(Row("DescrStatoTessFid")))
 		Assert.Equal(Card.Codice, CStr(Row("Codice")))
 		Assert.Equal("Rossi", CStr(Row("Cognome")))

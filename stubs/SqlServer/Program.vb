@@ -1,7 +1,8 @@
 ' Stand-in for SQL Server. It speaks as much TDS 7.4 as System.Data.SqlClient needs with
 ' Encrypt=False (pre-login, login, SQL batches, RPC requests) on 127.0.0.1 and hands each
-' statement to PostgreSQL. Settings: SQLSERVER_PORT (1433) and SQLSERVER_PG, the Npgsql
-' connection string of the PostgreSQL database.
+' statement to PostgreSQL. Settings: SQLSERVER_PORT (1433), SQLSERVER_PG, the Npgsql
+' connection string of the PostgreSQL database, and SQLSERVER_SQL, the files of the database's
+' own SQL, whose spelling of the names the result columns take.
 Imports System.IO
 Imports System.Net
 Imports System.Net.Sockets
@@ -9,6 +10,7 @@ Imports System.Net.Sockets
 Module Program
 
 	Private PgConnString As String
+	Private DbSpellings As Dictionary(Of String, String)
 
 	' Token and type codes of TDS
 	Private Const INTN As Byte = &H26, BITN As Byte = &H68, FLTN As Byte = &H6D, DATETIMN As Byte = &H6F, DECIMALN As Byte = &H6A, NUMERICN As Byte = &H6C
@@ -32,6 +34,8 @@ Module Program
 	Sub Main()
 		Dim Port As Integer = CInt(If(Environment.GetEnvironmentVariable("SQLSERVER_PORT"), "1433"))
 		PgConnString = If(Environment.GetEnvironmentVariable("SQLSERVER_PG"), "Host=/var/run/postgresql;Username=root;Database=fidelity")
+		Dim SqlFiles As String() = If(Environment.GetEnvironmentVariable("SQLSERVER_SQL"), "").Split(Path.PathSeparator, StringSplitOptions.RemoveEmptyEntries)
+		DbSpellings = Spellings(String.Join(vbLf, SqlFiles.Select(AddressOf File.ReadAllText)))
 		Dim Listener As New TcpListener(IPAddress.Loopback, Port)
 		Listener.Start()
 		Console.WriteLine("SQL Server stand-in listening on 127.0.0.1:{0}", Port)
@@ -220,7 +224,7 @@ Module Program
 						End If
 					Else
 						Do
-							If Reader.FieldCount > 0 Then WriteResultSet(Buffer, Reader, InnerDone)
+							If Reader.FieldCount > 0 Then WriteResultSet(Buffer, Reader, InnerDone, Spellings(Sql))
 						Loop While Reader.NextResult()
 						If Reader.RecordsAffected >= 0 Then Status = DONE_COUNT : Count = Reader.RecordsAffected
 					End If
@@ -241,6 +245,15 @@ Module Program
 		Dim Top As Match = Regex.Match(Sql, "\bTOP\s+(\d+)\s+", RegexOptions.IgnoreCase)
 		If Top.Success Then Sql = Sql.Remove(Top.Index, Top.Length).TrimEnd().TrimEnd(";"c) & " LIMIT " & Top.Groups(1).Value
 		Return Sql
+	End Function
+
+	' Each name that Sql writes, by its spelling there without regard to case; comments and strings left out
+	Private Function Spellings(Sql As String) As Dictionary(Of String, String)
+		Dim Names As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+		For Each M As Match In Regex.Matches(Regex.Replace(Sql, "--[^\n]*|'[^']*'", " "), "[A-Za-z_]\w*")
+			Names.TryAdd(M.Value, M.Value)
+		Next
+		Return Names
 	End Function
 
 	' A value as untyped text, which PostgreSQL types from where it is used; Booleans as 1 and 0
@@ -364,8 +377,11 @@ Module Program
 		WriteValue(Out, P.Type, P.MaxLen, P.Scale, Value)
 	End Sub
 
-	''' <summary>COLMETADATA, a ROW for each row and a DONE with the row count.</summary>
-	Private Sub WriteResultSet(Out As BinaryWriter, Reader As NpgsqlDataReader, DoneToken As Byte)
+	''' <summary>
+	''' COLMETADATA, a ROW for each row and a DONE with the row count. A column is named as the
+	''' statement (Names) writes it, else as the database's own SQL does, as SQL Server names it.
+	''' </summary>
+	Private Sub WriteResultSet(Out As BinaryWriter, Reader As NpgsqlDataReader, DoneToken As Byte, Names As Dictionary(Of String, String))
 		Dim Columns = Reader.GetColumnSchema()
 		Dim Types(Reader.FieldCount - 1) As Byte, MaxLens(Reader.FieldCount - 1) As Integer, Scales(Reader.FieldCount - 1) As Byte
 		Out.Write(CByte(&H81))
@@ -394,7 +410,9 @@ Module Program
 				Case NVARCHAR : Out.Write(CUShort(MaxLens(I))) : Out.Write(Collation)
 				Case Else : Out.Write(CByte(MaxLens(I)))
 			End Select
-			Out.Write(BVarChar(Reader.GetName(I)))
+			Dim Name As String = Reader.GetName(I), Written As String = Nothing
+			If Names.TryGetValue(Name, Written) OrElse DbSpellings.TryGetValue(Name, Written) Then Name = Written
+			Out.Write(BVarChar(Name))
 		Next
 		Dim Rows As Long = 0
 		While Reader.Read()
