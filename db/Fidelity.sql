@@ -448,11 +448,9 @@ BEGIN
 	IF NOT FOUND THEN PERFORM RowChanged('TesseraFidelity_Movimenti', IDTessFidMov); END IF;
 END $$;
 
--- Seed: the descriptions of the card states (group 22) in language 0, the head office and the user -1
+-- Seed: the descriptions of the card states (group 22) in language 0, and the head office
 INSERT INTO InfoComuneDescrizione (CodLingua, IDInfoComune, Codice, Descrizione) VALUES
 	(0, 22, 1, 'Attiva'),
 	(0, 22, 2, 'Non valida');
 
 INSERT INTO PuntoVendita (Codice, Descrizione, FLSede) VALUES ('SEDE', 'Sede', 1);
-
-INSERT INTO Utente (IDUtente, CodLingua) VALUES (-1, 0);

@@ -91,7 +91,7 @@ Public Class ClienteFidConsensi
 
         _MSSqlServer.ExecStoredProcedure(SQLSProc, _DBConn, ReturnValueType.None, 360)
 
-        Item.ID = CInt(SQLSProc.IDFieldValue)
+        Item.ID = CLng(SQLSProc.IDFieldValue)
         Item.TimeStamp = SQLSProc.TimeStampFieldValue
 
     End Sub

@@ -37,8 +37,8 @@ Public Class ClientiFid
 
         ClientiWithSameEMailCount = CInt(_MSSqlServer.ExecuteScalar(SQLCmd, _DBConn))
 
-        ' True only when no other customer holds this address. An empty string is matched like
-        ' any other value.
+        ' True only when no other customer holds this address. CheckItem doesn't call this for
+        ' an empty one.
         Return ClientiWithSameEMailCount = 0
 
     End Function
@@ -69,8 +69,8 @@ Public Class ClientiFid
 
         ClientiWithSameTelMobileCount = CInt(_MSSqlServer.ExecuteScalar(SQLCmd, _DBConn))
 
-        ' True only when no other customer holds this mobile number. An empty string is
-        ' matched like any other value.
+        ' True only when no other customer holds this mobile number. CheckItem doesn't call
+        ' this for an empty one.
         Return ClientiWithSameTelMobileCount = 0
 
     End Function
@@ -401,7 +401,8 @@ Public Class ClientiFid
         End If
 
         ' se tutte le verifiche solo passate, verifica che il numero di cellulare sia univoco
-        If NumTelMobileUnivoco Then
+        ' Skipped for an empty mobile, which more than one customer may have.
+        If NumTelMobileUnivoco AndAlso Not String.IsNullOrEmpty(Item.TelMobile) Then
             ' Item.ID keeps the customer's own row out of the count.
             If Not CheckUniqueTelMobile(Item.TelMobile, Item.ID) Then
                 Return ClientiFid_CheckItemResult.TelMobileNonUnivoco
@@ -419,7 +420,8 @@ Public Class ClientiFid
         End If
 
         ' se tutte le verifiche solo passate, verifica che l'indirizzo e-mail sia univoco
-        If EMailUnivoca Then
+        ' Skipped for an empty address, as for the mobile.
+        If EMailUnivoca AndAlso Not String.IsNullOrEmpty(Item.IndirizzoEMail) Then
             If Not CheckUniqueEMail(Item.IndirizzoEMail, Item.ID) Then
                 Return ClientiFid_CheckItemResult.IndirizzoMailNonUnivoco
             End If

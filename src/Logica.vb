@@ -158,7 +158,7 @@ Public Class Logica
 			SQL = String.Format("SELECT {0} FROM {1} ", String.Join(",", Fields), "viewClienteFidelity") &
 						String.Format(" LEFT JOIN {0} ON CAST(DECRYPTBYPASSPHRASE('{1}', {2}.{3}) AS VARCHAR(MAX)) = {4}.{5}",
 													 "viewTesseraFidelity", If(_strPassPhrase, String.Empty).Replace("'", "''"), "viewTesseraFidelity", "IDClienteFid", "viewClienteFidelity", "IDClienteFid") &
-						String.Format(" INNER JOIN Utente On Utente.IDUtente = {0}", IDUtente)
+						If(IDUtente = -1, String.Empty, String.Format(" INNER JOIN Utente On Utente.IDUtente = {0}", IDUtente))
 			If Not String.IsNullOrEmpty(Filter) Then SQL &= " WHERE " & Filter
 			rValue = DB.GetDataTable(SQL, DBConn, Nothing, 360, Nothing)
 

@@ -115,7 +115,7 @@ Public Class TessFidMovs : Inherits Anag.AnagBaseItemWithInt64ID
             Item.IDPVExec = CType(DRD.Item("IDPVExec"), Int32)
             Item.IDPVDest = CType(DRD.Item("IDPVDest"), Int32)
             Item.Data = CType(DRD.Item("Data"), Date)
-            Item.IDScontrino = CType(DRD.Item("IDScontrino"), Int32)
+            Item.IDScontrino = CType(DRD.Item("IDScontrino"), Int64)
             Item.NumRigaScontrino = CType(DRD.Item("NumRigaScontrino"), Int32)
             Item.IDArtPremio = CType(DRD.Item("IDArtPremio"), Int32)
             Item.Valore = CType(DRD.Item("Valore"), Decimal)
@@ -143,7 +143,7 @@ Public Class TessFidMovs : Inherits Anag.AnagBaseItemWithInt64ID
         ' aggiunge l'elemento.
         Me._MSSqlServer.ExecStoredProcedure(SQL, Me._DBConn, SqlServer.MSSqlServer.ReturnValueType.NoReturn, Me._MSSqlServer.DefaultTimeout)
         ' imposta valori di ritorno.
-        Item.ID = CInt(SQL.IDFieldValue)
+        Item.ID = CLng(SQL.IDFieldValue)
         ' Item is ByRef, so the caller receives the new ID and timestamp. Keep the timestamp
         ' for the next UpdItem.
         Item.TimeStamp = SQL.TimeStampFieldValue

@@ -138,6 +138,8 @@ Public Class AnagraficheTests
 	<Fact>
 	Public Sub CardMovements_AreAddedFoundUpdatedAndExported()
 		Dim Card = NewCard()
+		' movement IDs past the 32-bit range
+		Exec("SELECT setval('tesserafidelity_movimenti_idtessfidmov_seq', GREATEST(last_value, 3000000000)) FROM tesserafidelity_movimenti_idtessfidmov_seq")
 		Using DB As New TessFidMovs(Params)
 			Dim Mov As New TessFidMovs.TessFidMov
 			Mov.SetDefault()

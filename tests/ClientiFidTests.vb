@@ -64,6 +64,9 @@ Public Class ClientiFidTests
 		Item.Telefono1 = "+39 050 123456"
 		Assert.Equal(CheckResult.Telefono2NonCorretto, _Customers.CheckItem(Item))
 		Item.Telefono2 = ""
+		' an empty mobile or address is no duplicate of another customer's empty one
+		NewCustomer()
+		Assert.Equal(CheckResult.OK, _Customers.CheckItem(Item, EMailUnivoca:=True, NumTelMobileUnivoco:=True))
 		Assert.Equal(CheckResult.TelMobileObbligatorio, _Customers.CheckItem(Item, NumTelMobileObbligatorio:=True))
 		Item.TelMobile = "333/12a"
 		Assert.Equal(CheckResult.TelMobileNonCorretto, _Customers.CheckItem(Item))
