@@ -139,26 +139,29 @@ Public Class PrenotazioniPremioFid
 		Dim PPF As PrenotazionePremioFid
 		PPF = New PrenotazionePremioFid
 		Dim Items As New ObjectModel.Collection(Of PrenotazionePremioFid)
-		Do While DR.Read
-			PPF.IDTessFid = CInt(DR(TableField_IDTessFid))
-			PPF.IDAccumulatoreFid = CInt(DR(TableField_IDAccumulatoreFid))
-			PPF.IDArtPremio = CInt(DR(TableField_IDArtPremio))
-			PPF.Ritirata = CBool(DR(TableField_FLRitirata))
-			PPF.Qta = CInt(DR(TableField_Qta))
-			PPF.Valore = CInt(DR(TableField_Valore))
-			PPF.TessFidCod = DR(TableField_TessFidCod).ToString.Trim
-			PPF.SaldoCasse = CBool(DR(TableField_FLSaldoCasse))
-			PPF.IDRaccoltaFid = CInt(DR(TableField_IDRaccoltaFid))
-			PPF.RaccoltaFidCod = DR(TableField_RaccoltaFidCod).ToString.Trim
-			PPF.RaccoltaFidDescr = DR(TableField_RaccoltaFidDescr).ToString.Trim
-			PPF.RaccoltaFidDataFineRitiroPremi = CDate(DR(TableField_RaccoltaFidDataFineRitiroPremi))
-			PPF.ArtPremioCod = DR(TableField_ArtPremioCod).ToString.Trim
-			PPF.ArtPremioDescr = DR(TableField_ArtPremioDescr).ToString.Trim
+		Try
+			Do While DR.Read
+				PPF.IDTessFid = CInt(DR(TableField_IDTessFid))
+				PPF.IDAccumulatoreFid = CInt(DR(TableField_IDAccumulatoreFid))
+				PPF.IDArtPremio = CInt(DR(TableField_IDArtPremio))
+				PPF.Ritirata = CBool(DR(TableField_FLRitirata))
+				PPF.Qta = CInt(DR(TableField_Qta))
+				PPF.Valore = CInt(DR(TableField_Valore))
+				PPF.TessFidCod = DR(TableField_TessFidCod).ToString.Trim
+				PPF.SaldoCasse = CBool(DR(TableField_FLSaldoCasse))
+				PPF.IDRaccoltaFid = CInt(DR(TableField_IDRaccoltaFid))
+				PPF.RaccoltaFidCod = DR(TableField_RaccoltaFidCod).ToString.Trim
+				PPF.RaccoltaFidDescr = DR(TableField_RaccoltaFidDescr).ToString.Trim
+				PPF.RaccoltaFidDataFineRitiroPremi = CDate(DR(TableField_RaccoltaFidDataFineRitiroPremi))
+				PPF.ArtPremioCod = DR(TableField_ArtPremioCod).ToString.Trim
+				PPF.ArtPremioDescr = DR(TableField_ArtPremioDescr).ToString.Trim
 
-			Items.Add(PPF)
+				Items.Add(PPF)
 
-		Loop
-		DR.Close()
+			Loop
+		Finally
+			DR.Close()
+		End Try
 		Return Items
 
 	End Function

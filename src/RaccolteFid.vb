@@ -89,19 +89,21 @@ Public Class RaccolteFid : Inherits AnagBaseItemWithIntIDAndStrCode
         ret.SetDefault()
 
         ' With no matching row, the SetDefault values are returned, with ID -1.
-        If reader.Read Then
-            ret.ID = CInt(reader("IDRaccoltaFid"))
-            ret.Codice = reader("Codice").ToString
-            ret.Descrizione = reader("Descrizione").ToString
-            ret.DataInizio = CDate(reader("DataInizio"))
-            ret.DataFine = CDate(reader("DataFine"))
-            ret.DataFineRitiroPremi = CDate(reader("DataFineRitiroPremi"))
-            ret.PrioritaCasse = CByte(reader("PrioritaCasse"))
-            ret.Nota = reader("Nota").ToString
-            ret.TimeStamp = reader("TimeStampCol")
-        End If
-
-        reader.Close()
+        Try
+            If reader.Read Then
+                ret.ID = CInt(reader("IDRaccoltaFid"))
+                ret.Codice = reader("Codice").ToString
+                ret.Descrizione = reader("Descrizione").ToString
+                ret.DataInizio = CDate(reader("DataInizio"))
+                ret.DataFine = CDate(reader("DataFine"))
+                ret.DataFineRitiroPremi = CDate(reader("DataFineRitiroPremi"))
+                ret.PrioritaCasse = CByte(reader("PrioritaCasse"))
+                ret.Nota = reader("Nota").ToString
+                ret.TimeStamp = reader("TimeStampCol")
+            End If
+        Finally
+            reader.Close()
+        End Try
 
         Return ret
     End Function

@@ -218,9 +218,10 @@ Public Class TessereFid
             End If
 
             ' aggiorno in automatico il cliente di TessNew, se non è assegnato ad un cliente
-            If TessNew.IDClienteFid = -1 Then
+            ' (saved below, once every check has passed)
+            Dim TessNewSenzaCliente As Boolean = (TessNew.IDClienteFid = -1)
+            If TessNewSenzaCliente Then
                 TessNew.IDClienteFid = TessOld.IDClienteFid
-                UpdItem(TessNew)
             End If
 
             ' chk che i codici IDClienteFid di TessOld e TessNew siano uguali
@@ -240,6 +241,7 @@ Public Class TessereFid
             End If
 
             ' aggiornamento tessere
+            If TessNewSenzaCliente Then UpdItem(TessNew)
             If TessOld.IDTessFidMadre = -1 Then
                 TessOld.IDTessFidMadre = TessNew.ID
                 TessOld.Nota = Nota
@@ -312,38 +314,40 @@ Public Class TessereFid
 
 		getTessera.SetDefault()
 
-		If myReader.Read = True Then
-			getTessera.ID = CInt(myReader("IDTessFid"))
-			getTessera.Codice = myReader("Codice").ToString
-			getTessera.IDCategoriaTessFid = CInt(myReader("IDCategoriaTessFid"))
-			getTessera.IDCircuitoTessFid = CInt(myReader("IDCircuitoTessFid"))
-			getTessera.Stato = CShort(myReader("CodStato"))
-			getTessera.IDClienteFid = CInt(myReader("IDClienteFidEncoded"))
-			getTessera.IDPV = CInt(myReader("IDPV"))
-			getTessera.IDTessFidMadre = CInt(myReader("IDTessFidMadre"))
-			getTessera.DataEmissione = CDate(myReader("DataEmissione"))
-			getTessera.DataPrimaSpesa = CDate(myReader("DataPrimaSpesa"))
-			getTessera.DataUltimaSpesa = CDate(myReader("DataUltimaSpesa"))
-			getTessera.DataCreazione = CDate(myReader("DataCreazione"))
-			getTessera.DataScadenza = CDate(myReader("DataScadenza"))
-			getTessera.Modificato = CBool(myReader("FLModificato"))
-			getTessera.Nota = myReader("Nota").ToString
-            getTessera.TimeStamp = myReader("TimeStampCol")
+		Try
+			If myReader.Read = True Then
+				getTessera.ID = CInt(myReader("IDTessFid"))
+				getTessera.Codice = myReader("Codice").ToString
+				getTessera.IDCategoriaTessFid = CInt(myReader("IDCategoriaTessFid"))
+				getTessera.IDCircuitoTessFid = CInt(myReader("IDCircuitoTessFid"))
+				getTessera.Stato = CShort(myReader("CodStato"))
+				getTessera.IDClienteFid = CInt(myReader("IDClienteFidEncoded"))
+				getTessera.IDPV = CInt(myReader("IDPV"))
+				getTessera.IDTessFidMadre = CInt(myReader("IDTessFidMadre"))
+				getTessera.DataEmissione = CDate(myReader("DataEmissione"))
+				getTessera.DataPrimaSpesa = CDate(myReader("DataPrimaSpesa"))
+				getTessera.DataUltimaSpesa = CDate(myReader("DataUltimaSpesa"))
+				getTessera.DataCreazione = CDate(myReader("DataCreazione"))
+				getTessera.DataScadenza = CDate(myReader("DataScadenza"))
+				getTessera.Modificato = CBool(myReader("FLModificato"))
+				getTessera.Nota = myReader("Nota").ToString
+                getTessera.TimeStamp = myReader("TimeStampCol")
 
-            getTessera.DescrStato = myReader("DescrStatoTessFid").ToString
-            getTessera.DescrCategoria = myReader("DescrCatTessFid").ToString
-            getTessera.DescrCircuito = myReader("DescrCircuitoTessFid").ToString
-            getTessera.DescrPV = myReader("DescrPV").ToString
-            getTessera.CodCategoria = myReader("CodCatTessFid").ToString
-            getTessera.CodCircuito = myReader("CodCircuitoTessFid").ToString
-            getTessera.CodPV = myReader("CodPV").ToString
-            getTessera.Cognome = myReader("Cognome").ToString
-            getTessera.Nome = myReader("Nome").ToString
-            getTessera.CodTessFidMadre = myReader("CodTessFidMadre").ToString
+                getTessera.DescrStato = myReader("DescrStatoTessFid").ToString
+                getTessera.DescrCategoria = myReader("DescrCatTessFid").ToString
+                getTessera.DescrCircuito = myReader("DescrCircuitoTessFid").ToString
+                getTessera.DescrPV = myReader("DescrPV").ToString
+                getTessera.CodCategoria = myReader("CodCatTessFid").ToString
+                getTessera.CodCircuito = myReader("CodCircuitoTessFid").ToString
+                getTessera.CodPV = myReader("CodPV").ToString
+                getTessera.Cognome = myReader("Cognome").ToString
+                getTessera.Nome = myReader("Nome").ToString
+                getTessera.CodTessFidMadre = myReader("CodTessFidMadre").ToString
 
-        End If
-
-		myReader.Close()
+            End If
+		Finally
+			myReader.Close()
+		End Try
 
 		Return getTessera
 	End Function
