@@ -7,7 +7,12 @@ here=$(cd "$(dirname "$0")" && pwd)
 port=${SQLSERVER_PORT:-1433}
 db=${SQLSERVER_DB:-fidelity}
 
-pg_lsclusters -h | grep -q online || pg_ctlcluster 15 main start
+if ! pg_lsclusters -h | grep -q online; then
+  # a socket lock left by a server that no longer runs stops the start when its process id has
+  # since gone to another process
+  rm -f /var/run/postgresql/.s.PGSQL.*.lock
+  pg_ctlcluster 15 main start
+fi
 until pg_isready -q; do sleep 0.5; done
 su postgres -c "psql -qtAc \"SELECT 1 FROM pg_roles WHERE rolname = '$(whoami)'\"" | grep -q 1 ||
   su postgres -c "createuser --superuser $(whoami)"
