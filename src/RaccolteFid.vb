@@ -62,7 +62,7 @@ Public Class RaccolteFid : Inherits AnagBaseItemWithIntIDAndStrCode
                 If MakeItem Then
                     Dim itm As New RaccoltaFid
                     itm.SetDefault()
-                    itm.Codice = Codice.ToString
+                    itm.Codice = Codice
                     itm.Descrizione = String.Format("Raccolta Fidelity {0}", Codice)
 
                     ' The period is saved with the SetDefault dates. AddItem fills itm.ID,

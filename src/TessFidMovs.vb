@@ -121,7 +121,7 @@ Public Class TessFidMovs : Inherits Anag.AnagBaseItemWithInt64ID
             Item.Valore = CType(DRD.Item("Valore"), Decimal)
             ' Nota is trimmed on read, so trailing spaces stored in the column are not
             ' returned.
-            Item.Nota = CType(DRD.Item("Nota").ToString.Trim, String)
+            Item.Nota = DRD.Item("Nota").ToString.Trim
             Item.TimeStamp = DRD.Item("TimeStampCol")
         End If
         DRD.Close()

@@ -357,7 +357,7 @@ Public Class TessereFid
 
         With oSPDef
             .ParamNames = New String() {"@Codice", "@IDCategoriaTessFid", "@IDCircuitoTessFid", "@CodStato", "@IDClienteFid", "@IDPV", "@IDTessFidMadre", "@DataEmissione", "@DataPrimaSpesa", "@DataUltimaSpesa", "@DataCreazione", "@DataScadenza", "@FLModificato", "@Nota", "@PassPhrase", "@TimeStampCol", "@IDTessFid"}
-            .ParamValues = New Object() {Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid, CShort(Item.Stato).ToString("D"), Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione, Item.DataPrimaSpesa, Item.DataUltimaSpesa, Item.DataCreazione, Item.DataScadenza, Item.Modificato, Item.Nota, _strPassPhrase, DBNull.Value, -1}
+            .ParamValues = New Object() {Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid, Item.Stato.ToString("D"), Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione, Item.DataPrimaSpesa, Item.DataUltimaSpesa, Item.DataCreazione, Item.DataScadenza, Item.Modificato, Item.Nota, _strPassPhrase, DBNull.Value, -1}
         End With
         _MSSqlServer.ExecStoredProcedure(oSPDef, _DBConn, , 360)
         Item.ID = CInt(oSPDef.IDFieldValue)
@@ -369,7 +369,7 @@ Public Class TessereFid
 
         With oSPDef
             .ParamNames = New String() {"@IDTessFid", "@Codice", "@IDCategoriaTessFid", "@IDCircuitoTessFid", "@CodStato", "@IDClienteFid", "@IDPV", "@IDTessFidMadre", "@DataEmissione", "@DataPrimaSpesa", "@DataUltimaSpesa", "@DataCreazione", "@DataScadenza", "@FLModificato", "@Nota", "@PassPhrase", "@OriginalTimeStampCol", "@TimeStampCol"}
-            .ParamValues = New Object() {Item.ID, Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid, CShort(Item.Stato).ToString("D"), Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione, Item.DataPrimaSpesa, Item.DataUltimaSpesa, Item.DataCreazione, Item.DataScadenza, Item.Modificato, Item.Nota, _strPassPhrase, Item.TimeStamp, DBNull.Value}
+            .ParamValues = New Object() {Item.ID, Item.Codice, Item.IDCategoriaTessFid, Item.IDCircuitoTessFid, Item.Stato.ToString("D"), Item.IDClienteFid, Item.IDPV, Item.IDTessFidMadre, Item.DataEmissione, Item.DataPrimaSpesa, Item.DataUltimaSpesa, Item.DataCreazione, Item.DataScadenza, Item.Modificato, Item.Nota, _strPassPhrase, Item.TimeStamp, DBNull.Value}
         End With
         _MSSqlServer.ExecStoredProcedure(oSPDef, _DBConn, , 360)
         Item.TimeStamp = oSPDef.TimeStampFieldValue
