@@ -126,7 +126,7 @@ Public Class ClientiFid
             CodProfessione = ClienteFid_Professione.NonDichiarata
             CodLivelloIstruzione = ClienteFid_LivelloIstruzione.NonDichiarato
             CodStatoCivile = ClienteFid_StatoCivile.NonDichiarato
-            CodTitolo = CType(1, ClienteFid_Titolo)
+            CodTitolo = ClienteFid_Titolo.NonSpecificato
             Telefono1 = String.Empty
             Telefono2 = String.Empty
             TelMobile = String.Empty
