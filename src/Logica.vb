@@ -194,7 +194,7 @@ Public Class Logica
 				Dim Excel_Row As DataRow
 				Dim TessFid As TessereFid.TesseraFid
 				Dim ClienteFid As ClientiFid.ClienteFid
-				Dim IDUtente As Integer = PuntiVenditaDB.GetItemID
+				Dim IDPVSede As Integer = PuntiVenditaDB.GetItemID
 				Dim IDAccFid As Integer
 				Dim NumPuntiAccFid As Integer
 				Dim StrValue As String
@@ -243,7 +243,7 @@ Public Class Logica
 						If IDAccFid = -1 Then
 							Log.WriteLog(Log.LevelType.Info, Log.LoggerType.Tracer, String.Format("Tessera {0} assegnazione punti non eseguita - codice accumulatore non in archivio.", TessFid.Codice), Nothing, Nothing)
 						Else
-							AssignManualPoints(TessFid.Codice, IDAccFid, If(TessFid.IDPV = -1, IDUtente, TessFid.IDPV), NumPuntiAccFid, String.Empty)
+							AssignManualPoints(TessFid.Codice, IDAccFid, If(TessFid.IDPV = -1, IDPVSede, TessFid.IDPV), NumPuntiAccFid, String.Empty)
 						End If
 
 					End If

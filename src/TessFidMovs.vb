@@ -91,7 +91,7 @@ Public Class TessFidMovs : Inherits Anag.AnagBaseItemWithInt64ID
     ''' Reads one movement by ID. When no row is found, the returned item keeps its SetDefault
     ''' values, with ID = -1.
     ''' </summary>
-    Public Function GetItem(IDTessMovFid As Int64) As TessFidMov
+    Public Function GetItem(IDTessFidMov As Int64) As TessFidMov
         Dim SQL As String
         Dim DRD As SqlDataReader
         Dim Item As New TessFidMov
@@ -99,7 +99,7 @@ Public Class TessFidMovs : Inherits Anag.AnagBaseItemWithInt64ID
         SQL = String.Format("SELECT * " & _
                             "FROM {0} " & _
                             "WHERE IDTessFidMov = {1}", _
-                            Me.TableName, IDTessMovFid)
+                            Me.TableName, IDTessFidMov)
         ' recupera il record dal database.
         DRD = Me._MSSqlServer.ExecuteReader(SQL, Me._DBConn, CommandBehavior.SingleResult, Me._MSSqlServer.DefaultTimeout)
         ' imposta i valori di default.
